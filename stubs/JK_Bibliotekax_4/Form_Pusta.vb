@@ -18,6 +18,8 @@ Public Class Form_Pusta
         SS_Dolny.Items.AddRange(New ToolStripItem() {TSL_Status, TS_ProgressBar})
         Controls.AddRange(New Control() {_Form_Opcje, SS_Gorny, SS_Dolny})
         MainMenuStrip = SS_Gorny
+        MyApp_Par_Dodatkowe.AddNew("Połączenie z bazą danych", "Host=localhost;Database=optima;Username=optima;Password=optima", "Connection string bazy danych", Nothing, Nothing)
+        MyApp_Par_Dodatkowe.AddNew("Ścieżka do plików LOG", "c:\JK_LOG", "", Nothing, Nothing)
         Using pom_klucz As RegistryKey = Registry.CurrentUser.CreateSubKey(KLUCZ_AUTOSTART)
             TSMI_AutoStart.Checked = pom_klucz.GetValue(Application.ProductName) IsNot Nothing
         End Using

@@ -166,11 +166,6 @@ Public Class Parametry_Dodatkowe
 
     Public ReadOnly Lista As New List(Of Parametr)
 
-    Public Sub New()
-        AddNew("Połączenie z bazą danych", "Host=localhost;Database=optima;Username=optima;Password=optima", "Connection string bazy danych", Nothing, Nothing)
-        AddNew("Ścieżka do plików LOG", "c:\JK_LOG", "", Nothing, Nothing)
-    End Sub
-
     Public Sub AddNew(ByVal nazwa As String, ByVal domyslna As String, ByVal opis As String, ByVal wartosci() As String, ByVal p_5 As Object)
         Lista.RemoveAll(Function(p) p.Nazwa = nazwa)
         Lista.Add(New Parametr With {.Nazwa = nazwa, .Opis = opis, .Wartosci = wartosci})

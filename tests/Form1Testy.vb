@@ -198,16 +198,19 @@ Public Class Form1Testy
     <Fact>
     Public Sub Zminimalizowane_okno_znika_z_paska_i_wraca_z_zasobnika()
         Dim pom_forma As Form1 = Nowa_Forma()
-        Czekaj(Sub() pom_forma.WindowState = FormWindowState.Minimized)
+        Czekaj(Function() False)
+        pom_forma.WindowState = FormWindowState.Minimized
+        Czekaj(Function() Not pom_forma.ShowInTaskbar)
         Assert.False(pom_forma.ShowInTaskbar)
         ' Under Mono, ShowInTaskbar recreates the window and Mono then reads it as Normal, so only the state is checked here.
-        Czekaj(Sub() GetType(Form1).GetMethod("NotifyIcon1_MouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pom_forma, {pom_forma.NotifyIcon1, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)}))
+        GetType(Form1).GetMethod("NotifyIcon1_MouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pom_forma, {pom_forma.NotifyIcon1, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
         Assert.Equal(FormWindowState.Normal, pom_forma.WindowState)
     End Sub
 
-    Private Sub Czekaj(ByVal akcja As Action)
-        akcja()
+    ''' <summary>Lets the window manager and the window work until the condition holds, one second at most.</summary>
+    Private Sub Czekaj(ByVal warunek As Func(Of Boolean))
         For pom_i As Integer = 1 To 50
+            If warunek() Then Exit For
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         Next

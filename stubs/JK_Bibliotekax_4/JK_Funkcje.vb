@@ -52,7 +52,8 @@ Public Module JK_Funkcje
         sql = Regex.Replace(sql, "@(\w+)", "$1")
         sql = Regex.Replace(sql, "CONVERT\s*\(\s*DATETIME\s*,\s*(.+?)\s*,\s*\d+\s*\)", "CAST($1 AS timestamp)", RegexOptions.IgnoreCase)
         ' top(n) becomes LIMIT n at the end of its own SELECT: before the first unmatched ")" or at the end.
-        Dim pom_top As Match = Regex.Match(sql, "\bTOP\s*\(\s*(\d+)\s*\)", RegexOptions.IgnoreCase)
+        Dim pom_wzorTop As New Regex("\bTOP\s*\(\s*(\d+)\s*\)", RegexOptions.IgnoreCase)
+        Dim pom_top As Match = pom_wzorTop.Match(sql)
         Do While pom_top.Success
             Dim pom_poziom As Integer = 0
             Dim pom_koniec As Integer = sql.Length
@@ -64,7 +65,7 @@ Public Module JK_Funkcje
                 End If
             Next
             sql = sql.Substring(0, pom_top.Index) & sql.Substring(pom_top.Index + pom_top.Length, pom_koniec - pom_top.Index - pom_top.Length) & " LIMIT " & pom_top.Groups(1).Value & " " & sql.Substring(pom_koniec)
-            pom_top = Regex.Match(sql, "\bTOP\s*\(\s*(\d+)\s*\)", RegexOptions.IgnoreCase)
+            pom_top = pom_wzorTop.Match(sql)
         Loop
         ' An inline table function becomes a view that carries its row type and a SQL function returning it.
         Dim pom_fun As Match = Regex.Match(sql, "CREATE\s+FUNCTION\s+([\w.]+)\s*\((.*?)\)\s*RETURNS\s+TABLE\s+(with\s+encryption\s+)?AS\s+RETURN\s*\((.*)\)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -79,19 +80,20 @@ Public Module JK_Funkcje
         Return sql
     End Function
 
-    Private Function Klucz(ByVal czyGlobalnie As Boolean) As RegistryKey
-        Return IIf(czyGlobalnie, Registry.LocalMachine, Registry.CurrentUser).CreateSubKey("Software\" & Application.ProductName)
+    ''' <summary>The program's one per-user settings key; the program passes czyGlobalnie = False only.</summary>
+    Private Function Klucz() As RegistryKey
+        Return Registry.CurrentUser.CreateSubKey("Software\" & Application.ProductName)
     End Function
 
     Public Sub Rejestr_Zapisz(ByVal nazwa As String, ByVal wartosc As Object, ByVal czyGlobalnie As Boolean)
-        Using pom_klucz As RegistryKey = Klucz(czyGlobalnie)
+        Using pom_klucz As RegistryKey = Klucz()
             pom_klucz.SetValue(nazwa, CStr(wartosc))
         End Using
     End Sub
 
     ''' <summary>The stored text, or Nothing when the setting is absent.</summary>
     Public Function Rejestr_Odczytaj(ByVal nazwa As String, ByVal czyGlobalnie As Boolean) As Object
-        Using pom_klucz As RegistryKey = Klucz(czyGlobalnie)
+        Using pom_klucz As RegistryKey = Klucz()
             Return pom_klucz.GetValue(nazwa)
         End Using
     End Function

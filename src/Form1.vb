@@ -254,8 +254,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Builds the whole IOF 2.6 stock and price document in one string. Prices, VAT and quantities
-    ''' are turned into text with the current Windows culture, so the decimal separator follows the
-    ''' regional settings.
+    ''' are written with a dot as the decimal separator, whatever the regional settings.
     ''' </summary>
     Private Function Przygotuj_Plik_XML2IaI_StockLight(ByVal pom_tab_TWR As DataTable) As String
         Dim pom_TowarID As Integer = -1
@@ -286,25 +285,25 @@ Public Class Form1
                 pom_CenaNettoP = _row_TWR.Item("CenaNettoP")
                 pom_Ilosc = _row_TWR.Item("Ilosc")
 
-                pom_wartosc = pom_wartosc & "<product id=""" & pom_TowarID & """ vat=""" & pom_Stawka_VAT & """>" & vbCr
+                pom_wartosc = pom_wartosc & "<product id=""" & pom_TowarID & """ vat=""" & XmlConvert.ToString(pom_Stawka_VAT) & """>" & vbCr
 
-                pom_wartosc = pom_wartosc & "<price gross=""" & pom_CenaBrutto & """ net=""" & pom_CenaNetto & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<srp gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<price gross=""" & XmlConvert.ToString(pom_CenaBrutto) & """ net=""" & XmlConvert.ToString(pom_CenaNetto) & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<srp gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
 
                 If pom_CenaBruttoP > -1 Then
-                    pom_wartosc = pom_wartosc & "<strikethrough_price gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
+                    pom_wartosc = pom_wartosc & "<strikethrough_price gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
                 End If
 
                 pom_wartosc = pom_wartosc & "<sizes>" & vbCr
                 ' The size code is the product ID, an underscore and the default size code. For
                 ' example, product 152 with size U gives "152_U".
-                pom_wartosc = pom_wartosc & "<size id=""" & pom_Rozmiar & """ code=""" & pom_TowarID & "_" & pom_Rozmiar & """ weight=""" & pom_Waga & """>" & vbCr
+                pom_wartosc = pom_wartosc & "<size id=""" & pom_Rozmiar & """ code=""" & pom_TowarID & "_" & pom_Rozmiar & """ weight=""" & XmlConvert.ToString(pom_Waga) & """>" & vbCr
 
-                pom_wartosc = pom_wartosc & "<price gross=""" & pom_CenaBrutto & """ net=""" & pom_CenaNetto & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<srp gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<strikethrough_price gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<price gross=""" & XmlConvert.ToString(pom_CenaBrutto) & """ net=""" & XmlConvert.ToString(pom_CenaNetto) & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<srp gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<strikethrough_price gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
 
-                pom_wartosc = pom_wartosc & "<stock id=""" & pom_MAG_ID_IAI & """ quantity=""" & pom_Ilosc & """/>" & vbCr
+                pom_wartosc = pom_wartosc & "<stock id=""" & pom_MAG_ID_IAI & """ quantity=""" & XmlConvert.ToString(pom_Ilosc) & """/>" & vbCr
                 pom_wartosc = pom_wartosc & "</size>" & vbCr
                 pom_wartosc = pom_wartosc & "</sizes>" & vbCr
                 pom_wartosc = pom_wartosc & "</product>" & vbCr
@@ -341,109 +340,113 @@ Public Class Form1
             w = New System.IO.StreamWriter(folderOdczyt & "FULL" & IIf(Rejestr_Odczytaj("Czy dodać do nazwy pliku datę i godzinę <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", "_" & Format(Now, "yyyy-MM-dd_HH.mm.ss"), "") & ".xml", False, UTFBezBOM)
             Dim pom_wartosc As String = ""
 
-            pom_wartosc = pom_wartosc & "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCr
-            ' The offer expires 30 days after it is generated.
-            pom_wartosc = pom_wartosc & "<offer file_format=""IOF"" version=""3.0"" generated_by=""Example Soft Jan Nowak JK_XML2IaI"" generated=""" & Format(Now, "yyyy-MM-dd HH:mm:ss") & """ expires=""" & Format(Now.AddDays(30), "yyyy-MM-dd HH:mm:ss") & """>" & vbCr
-            pom_wartosc = pom_wartosc & "<products xmlns:iaiext=""/developers/iof/extensions.phtml"" language=""pol"" currency=""PLN"">" & vbCr
-            w.Write(pom_wartosc)
-            w.Flush()
-            Dim pom_lp As Integer
-
-            For Each _row_TWR As DataRow In pom_tab_TWR.Rows
-                pom_wartosc = ""
-                pom_TowarID = _row_TWR.Item("Twr_TwrID")
-                pom_Stawka_VAT = _row_TWR.Item("Twr_Stawka")
-                Dim pom_Waga As Double = JK_Null(_row_TWR.Item("Twr_WagaKG"), 0)
-                pom_CenaBrutto = _row_TWR.Item("CenaBrutto")
-                pom_CenaNetto = _row_TWR.Item("CenaNetto")
-                pom_CenaBruttoP = _row_TWR.Item("CenaBruttoP")
-                pom_CenaNettoP = _row_TWR.Item("CenaNettoP")
-                pom_Ilosc = _row_TWR.Item("Ilosc")
-                Dim pom_Opis_HTML = _row_TWR.Item("TwrJ_OpisHTML")
-                Dim pom_Opis = (_row_TWR.Item("Twr_Opis") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
-                Dim pom_Name_HTML = _row_TWR.Item("TwrJ_NazwaHTML")
-                Dim pom_EAN = _row_TWR.Item("Twr_Ean")
-                Dim pom_UnitID As Integer = 0
-                Dim pom_UnitName = _row_TWR.Item("Twr_JM")
-                ' The producer and category names go into double-quoted attributes, so & and " are
-                ' escaped. They come from outer joins and can be empty.
-                Dim pom_ProducentNazwa = (_row_TWR.Item("Prd_Nazwa") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
-                Dim pom_ProducentID = _row_TWR.Item("Twr_PrdID")
-                Dim pom_KatNazwa = (_row_TWR.Item("TwGJ_Nazwa") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
-                Dim pom_KatID = _row_TWR.Item("Twes_TwGGIDNumer")
-                Dim pom_DostepnoscID = _row_TWR.Item("Twes_ESklepDostepnosc")
-
-                Form_Status_Dodaj_Opis("eksportuję towar: " & pom_Name_HTML, False, "", False, False)
-
-
-                pom_wartosc = pom_wartosc & "<product id=""" & pom_TowarID & """ vat=""" & pom_Stawka_VAT & """ currency=""PLN"" type=""regular"" producer_code_standard=""AUTO"" code_on_card=""" & pom_EAN & """>" & vbCr
-
-                pom_wartosc = pom_wartosc & "<producer id=""" & pom_ProducentID & """ name=""" & pom_ProducentNazwa & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<category id=""" & pom_KatID & """ name=""" & pom_KatNazwa & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<category_idosell id=""0"" path=""*Kategoria tymczasowa""/>" & vbCr
-                pom_wartosc = pom_wartosc & "<unit id=""" & pom_UnitID & """ name=""" & pom_UnitName & """/>" & vbCr
-                pom_wartosc = pom_wartosc & "<description>" & vbCr
-                ' The name and descriptions are kept as HTML inside CDATA, without escaping.
-                pom_wartosc = pom_wartosc & "<name xml:lang=""pol""><![CDATA[" & pom_Name_HTML & "]]></name>" & vbCr
-                pom_wartosc = pom_wartosc & "<long_desc xml:lang=""pol""><![CDATA[" & pom_Opis_HTML & "]]></long_desc>" & vbCr
-                pom_wartosc = pom_wartosc & "<short_desc xml:lang=""pol""><![CDATA[" & pom_Opis & "]]></short_desc>" & vbCr
-                pom_wartosc = pom_wartosc & "</description>" & vbCr
-                pom_wartosc = pom_wartosc & "<price gross=""" & pom_CenaBrutto & """  net=""" & pom_CenaNetto & """/>" & vbCr
-                If pom_CenaBruttoP > -1 Then
-                    pom_wartosc = pom_wartosc & "<strikethrough_retail_price gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
-                End If
-                pom_wartosc = pom_wartosc & "<sizes>" & vbCr
-                pom_wartosc = pom_wartosc & "<size available=""" & pom_DostepnoscID & """ id=""" & pom_Rozmiar & """ name=""" & pom_Rozmiar & """ panel_name=""" & pom_Rozmiar & """ code=""" & pom_TowarID & "_" & pom_Rozmiar & """ code_producer=""" & pom_EAN & """ weight=""" & pom_Waga & """>" & vbCr
-
-                pom_wartosc = pom_wartosc & "<price gross=""" & pom_CenaBrutto & """ net=""" & pom_CenaNetto & """/>" & vbCr
-                If pom_CenaBruttoP > -1 Then
-                    pom_wartosc = pom_wartosc & "<strikethrough_retail_price gross=""" & pom_CenaBruttoP & """ net=""" & pom_CenaNettoP & """/>" & vbCr
-                End If
-
-                pom_wartosc = pom_wartosc & "<stock id=""" & pom_MAG_ID_IAI & """ quantity=""" & pom_Ilosc & """/>" & vbCr
-
-
-                pom_wartosc = pom_wartosc & "</size>" & vbCr
-                pom_wartosc = pom_wartosc & "</sizes>" & vbCr
-
-                ' Photos are read with one query per product from the binary data attached to the
-                ' product's attributes.
-                Dim pom_tab_IMG As DataTable = Tabela_Select("DAB_NazwaPliku, DAB_Wartosc", "CDN.DaneBinarne INNER JOIN CDN.TwrAtrybuty ON CDN.DaneBinarne.DAB_DABID = CDN.TwrAtrybuty.TwA_DABID", " TwA_TwrId = " & pom_TowarID, "", False, 0)
-                If pom_tab_IMG.Rows.Count > 0 Then
-                    pom_wartosc = pom_wartosc & "<images>" & vbCr
-                    pom_wartosc = pom_wartosc & "<large>" & vbCr
-                    For Each _row_IMG As DataRow In pom_tab_IMG.Rows
-                        Dim pom_Stream As New System.IO.MemoryStream(CType(_row_IMG.Item("DAB_Wartosc"), Byte()))
-                        Dim pom_IMG As Image = System.Drawing.Image.FromStream(pom_Stream)
-                        ' Each photo is re-saved as JPEG under its stored file name in the photo
-                        ' folder, replacing any earlier file. The url attribute holds this same
-                        ' local path.
-                        pom_IMG.Save(JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku"), System.Drawing.Imaging.ImageFormat.Jpeg)
-                        pom_Stream.Dispose()
-                        ' The hash is computed from the saved file, so it must come after Save.
-                        pom_wartosc = pom_wartosc & "<image url=""" & JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku") & """ changed=""" & Format(Now, "yyyy-MM-dd HH:mm:ss") & """ hash=""" & MD5_File_Sum_Create(JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku")) & """ width=""" & pom_IMG.Width & """ height=""" & pom_IMG.Height & """/>" & vbCr
-                    Next
-                    pom_wartosc = pom_wartosc & "</large>" & vbCr
-                    pom_wartosc = pom_wartosc & "</images>" & vbCr
-                End If
-                pom_wartosc = pom_wartosc & "</product>" & vbCr
-                ' JK_Redukuj_Pamiec runs after every 21st product: the 21st, the 42nd and so on.
-                pom_lp = pom_lp + 1
-                If pom_lp > 20 Then
-                    JK_Redukuj_Pamiec()
-                    pom_lp = 0
-                End If
-                ' DoEvents keeps the window and its status responsive during a long export.
-                Application.DoEvents()
+            Try
+                pom_wartosc = pom_wartosc & "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCr
+                ' The offer expires 30 days after it is generated.
+                pom_wartosc = pom_wartosc & "<offer file_format=""IOF"" version=""3.0"" generated_by=""Example Soft Jan Nowak JK_XML2IaI"" generated=""" & Format(Now, "yyyy-MM-dd HH:mm:ss") & """ expires=""" & Format(Now.AddDays(30), "yyyy-MM-dd HH:mm:ss") & """>" & vbCr
+                pom_wartosc = pom_wartosc & "<products xmlns:iaiext=""/developers/iof/extensions.phtml"" language=""pol"" currency=""PLN"">" & vbCr
                 w.Write(pom_wartosc)
                 w.Flush()
-                pom_wartosc = ""
-            Next
-            pom_wartosc = pom_wartosc & "</products>" & vbCr
-            pom_wartosc = pom_wartosc & "</offer>" & vbCr
-            w.Write(pom_wartosc)
-            w.Flush()
-            w.Close()
+                Dim pom_lp As Integer
+
+                For Each _row_TWR As DataRow In pom_tab_TWR.Rows
+                    pom_wartosc = ""
+                    pom_TowarID = _row_TWR.Item("Twr_TwrID")
+                    pom_Stawka_VAT = _row_TWR.Item("Twr_Stawka")
+                    Dim pom_Waga As Double = JK_Null(_row_TWR.Item("Twr_WagaKG"), 0)
+                    pom_CenaBrutto = _row_TWR.Item("CenaBrutto")
+                    pom_CenaNetto = _row_TWR.Item("CenaNetto")
+                    pom_CenaBruttoP = _row_TWR.Item("CenaBruttoP")
+                    pom_CenaNettoP = _row_TWR.Item("CenaNettoP")
+                    pom_Ilosc = _row_TWR.Item("Ilosc")
+                    Dim pom_Opis_HTML = _row_TWR.Item("TwrJ_OpisHTML")
+                    Dim pom_Opis = (_row_TWR.Item("Twr_Opis") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
+                    Dim pom_Name_HTML = _row_TWR.Item("TwrJ_NazwaHTML")
+                    Dim pom_EAN = _row_TWR.Item("Twr_Ean")
+                    Dim pom_UnitID As Integer = 0
+                    Dim pom_UnitName = _row_TWR.Item("Twr_JM")
+                    ' The producer and category names go into double-quoted attributes, so & and " are
+                    ' escaped. They come from outer joins and can be empty.
+                    Dim pom_ProducentNazwa = (_row_TWR.Item("Prd_Nazwa") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
+                    Dim pom_ProducentID = _row_TWR.Item("Twr_PrdID")
+                    Dim pom_KatNazwa = (_row_TWR.Item("TwGJ_Nazwa") & "").ToString.Replace("&", "&amp;").Replace("""", "&quot;")
+                    Dim pom_KatID = _row_TWR.Item("Twes_TwGGIDNumer")
+                    Dim pom_DostepnoscID = _row_TWR.Item("Twes_ESklepDostepnosc")
+
+                    Form_Status_Dodaj_Opis("eksportuję towar: " & pom_Name_HTML, False, "", False, False)
+
+
+                    pom_wartosc = pom_wartosc & "<product id=""" & pom_TowarID & """ vat=""" & XmlConvert.ToString(pom_Stawka_VAT) & """ currency=""PLN"" type=""regular"" producer_code_standard=""AUTO"" code_on_card=""" & pom_EAN & """>" & vbCr
+
+                    pom_wartosc = pom_wartosc & "<producer id=""" & pom_ProducentID & """ name=""" & pom_ProducentNazwa & """/>" & vbCr
+                    pom_wartosc = pom_wartosc & "<category id=""" & pom_KatID & """ name=""" & pom_KatNazwa & """/>" & vbCr
+                    pom_wartosc = pom_wartosc & "<category_idosell id=""0"" path=""*Kategoria tymczasowa""/>" & vbCr
+                    pom_wartosc = pom_wartosc & "<unit id=""" & pom_UnitID & """ name=""" & pom_UnitName & """/>" & vbCr
+                    pom_wartosc = pom_wartosc & "<description>" & vbCr
+                    ' The name and descriptions are kept as HTML inside CDATA, without escaping.
+                    pom_wartosc = pom_wartosc & "<name xml:lang=""pol""><![CDATA[" & pom_Name_HTML & "]]></name>" & vbCr
+                    pom_wartosc = pom_wartosc & "<long_desc xml:lang=""pol""><![CDATA[" & pom_Opis_HTML & "]]></long_desc>" & vbCr
+                    pom_wartosc = pom_wartosc & "<short_desc xml:lang=""pol""><![CDATA[" & pom_Opis & "]]></short_desc>" & vbCr
+                    pom_wartosc = pom_wartosc & "</description>" & vbCr
+                    pom_wartosc = pom_wartosc & "<price gross=""" & XmlConvert.ToString(pom_CenaBrutto) & """  net=""" & XmlConvert.ToString(pom_CenaNetto) & """/>" & vbCr
+                    If pom_CenaBruttoP > -1 Then
+                        pom_wartosc = pom_wartosc & "<strikethrough_retail_price gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
+                    End If
+                    pom_wartosc = pom_wartosc & "<sizes>" & vbCr
+                    pom_wartosc = pom_wartosc & "<size available=""" & pom_DostepnoscID & """ id=""" & pom_Rozmiar & """ name=""" & pom_Rozmiar & """ panel_name=""" & pom_Rozmiar & """ code=""" & pom_TowarID & "_" & pom_Rozmiar & """ code_producer=""" & pom_EAN & """ weight=""" & XmlConvert.ToString(pom_Waga) & """>" & vbCr
+
+                    pom_wartosc = pom_wartosc & "<price gross=""" & XmlConvert.ToString(pom_CenaBrutto) & """ net=""" & XmlConvert.ToString(pom_CenaNetto) & """/>" & vbCr
+                    If pom_CenaBruttoP > -1 Then
+                        pom_wartosc = pom_wartosc & "<strikethrough_retail_price gross=""" & XmlConvert.ToString(pom_CenaBruttoP) & """ net=""" & XmlConvert.ToString(pom_CenaNettoP) & """/>" & vbCr
+                    End If
+
+                    pom_wartosc = pom_wartosc & "<stock id=""" & pom_MAG_ID_IAI & """ quantity=""" & XmlConvert.ToString(pom_Ilosc) & """/>" & vbCr
+
+
+                    pom_wartosc = pom_wartosc & "</size>" & vbCr
+                    pom_wartosc = pom_wartosc & "</sizes>" & vbCr
+
+                    ' Photos are read with one query per product from the binary data attached to the
+                    ' product's attributes.
+                    Dim pom_tab_IMG As DataTable = Tabela_Select("DAB_NazwaPliku, DAB_Wartosc", "CDN.DaneBinarne INNER JOIN CDN.TwrAtrybuty ON CDN.DaneBinarne.DAB_DABID = CDN.TwrAtrybuty.TwA_DABID", " TwA_TwrId = " & pom_TowarID, "", False, 0)
+                    If pom_tab_IMG.Rows.Count > 0 Then
+                        pom_wartosc = pom_wartosc & "<images>" & vbCr
+                        pom_wartosc = pom_wartosc & "<large>" & vbCr
+                        For Each _row_IMG As DataRow In pom_tab_IMG.Rows
+                            Dim pom_Stream As New System.IO.MemoryStream(CType(_row_IMG.Item("DAB_Wartosc"), Byte()))
+                            Dim pom_IMG As Image = System.Drawing.Image.FromStream(pom_Stream)
+                            ' Each photo is re-saved as JPEG under its stored file name in the photo
+                            ' folder, replacing any earlier file. The url attribute holds this same
+                            ' local path.
+                            pom_IMG.Save(JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku"), System.Drawing.Imaging.ImageFormat.Jpeg)
+                            pom_Stream.Dispose()
+                            ' The hash is computed from the saved file, so it must come after Save.
+                            pom_wartosc = pom_wartosc & "<image url=""" & JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku") & """ changed=""" & Format(Now, "yyyy-MM-dd HH:mm:ss") & """ hash=""" & MD5_File_Sum_Create(JK_LastChar(_Sciezka_Do_Foto, "\") & _row_IMG.Item("DAB_NazwaPliku")) & """ width=""" & pom_IMG.Width & """ height=""" & pom_IMG.Height & """/>" & vbCr
+                            pom_IMG.Dispose()
+                        Next
+                        pom_wartosc = pom_wartosc & "</large>" & vbCr
+                        pom_wartosc = pom_wartosc & "</images>" & vbCr
+                    End If
+                    pom_wartosc = pom_wartosc & "</product>" & vbCr
+                    ' JK_Redukuj_Pamiec runs after every 21st product: the 21st, the 42nd and so on.
+                    pom_lp = pom_lp + 1
+                    If pom_lp > 20 Then
+                        JK_Redukuj_Pamiec()
+                        pom_lp = 0
+                    End If
+                    ' DoEvents keeps the window and its status responsive during a long export.
+                    Application.DoEvents()
+                    w.Write(pom_wartosc)
+                    w.Flush()
+                    pom_wartosc = ""
+                Next
+                pom_wartosc = pom_wartosc & "</products>" & vbCr
+                pom_wartosc = pom_wartosc & "</offer>" & vbCr
+                w.Write(pom_wartosc)
+                w.Flush()
+            Finally
+                w.Close()
+            End Try
             Form_Status_Dodaj_Opis("Zakończono eksport.", False, "", False, False)
             Return pom_wartosc
         Else

@@ -14,7 +14,8 @@ Public Class Form1Testy
     Private ReadOnly _Formy As New List(Of Form1)
 
     Public Sub New()
-        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        ' Polish regional settings, whose decimal separator is a comma: the XML must still have dots.
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("pl-PL")
         ' The test host has no entry assembly, so the library names its settings key after itself.
         Using pom_klucz As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\" & GetType(Form_Pusta).Assembly.GetName.Name)
             For Each pom_nazwa As String In pom_klucz.GetValueNames
@@ -132,6 +133,7 @@ Public Class Form1Testy
         Assert.Contains("<producer id=""1"" name=""Kowalski &amp; &quot;Syn&quot;""/>" & vbCr & "<category id=""100"" name=""Narzędzia""/>", pom_xml)
         Assert.Contains("<name xml:lang=""pol""><![CDATA[Nazwa 901]]></name>", pom_xml)
         Assert.Contains("<short_desc xml:lang=""pol""><![CDATA[Opis &amp; &quot;x&quot;]]></short_desc>", pom_xml)
+        Assert.Contains("<price gross=""12.3""  net=""10""/>", pom_xml)
         Assert.Contains("<size available=""3"" id=""U""", pom_xml)
         Assert.Contains("<image url=""c:\foto\foto901.jpg"" changed=", pom_xml)
         Assert.Contains(" hash=""" & MD5_File_Sum_Create("c:\foto\foto901.jpg") & """ width=""5"" height=""2""/>", pom_xml)

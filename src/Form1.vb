@@ -321,7 +321,7 @@ Public Class Form1
     ''' Writes the IOF 3.0 file product by product and flushes after each one, so only one product
     ''' is held in memory. The return value holds only the closing tags, not the document.
     ''' </summary>
-    Private Function Przygotuj_Plik_XML2IaI_Full(ByVal pom_tab_TWR As DataTable, ByVal folderOdczyt As String) As String
+    Private Function Przygotuj_Plik_XML2IaI_Full(ByVal pom_tab_TWR As DataTable, ByVal pom_folder As String) As String
         Dim pom_TowarID As Integer = -1
         Dim pom_Stawka_VAT As Double = 23
         Dim pom_CenaBrutto As Double = 0
@@ -337,7 +337,7 @@ Public Class Form1
         If pom_tab_TWR.Rows.Count > 0 Then
             Dim UTFBezBOM As New System.Text.UTF8Encoding(False)
             Dim w As System.IO.StreamWriter
-            w = New System.IO.StreamWriter(folderOdczyt & "FULL" & IIf(Rejestr_Odczytaj("Czy dodać do nazwy pliku datę i godzinę <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", "_" & Format(Now, "yyyy-MM-dd_HH.mm.ss"), "") & ".xml", False, UTFBezBOM)
+            w = New System.IO.StreamWriter(pom_folder & "FULL" & IIf(Rejestr_Odczytaj("Czy dodać do nazwy pliku datę i godzinę <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", "_" & Format(Now, "yyyy-MM-dd_HH.mm.ss"), "") & ".xml", False, UTFBezBOM)
             Dim pom_wartosc As String = ""
 
             Try

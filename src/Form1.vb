@@ -85,7 +85,7 @@ Public Class Form1
     Private Sub NumericUpDown1_ValueChanged(sender As System.Object, e As System.EventArgs) Handles NumericUpDown1.ValueChanged
         If _load Then Exit Sub
         ' Changing the interval restarts the countdown from the new value.
-        __czas = Convert.ToInt64(NumericUpDown1.Value)
+        __czas = NumericUpDown1.Value
         Rejestr_Zapisz("Interwal", NumericUpDown1.Value, False)
         Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
         Label_kolejne.Visible = True
@@ -109,15 +109,15 @@ Public Class Form1
             Rejestr_Zapisz("Interwal", 1, False)
         End If
         NumericUpDown1.Value = Rejestr_Odczytaj("Interwal", False)
-        __czas = Convert.ToInt64(NumericUpDown1.Value)
+        __czas = NumericUpDown1.Value
         Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
 
 
         ' Setting Checked here fires CheckedChanged, which enables the timer and the group box but
         ' skips the registry write while _load is True.
-        CheckBox_Automat.Checked = IIf(Rejestr_Odczytaj("Automat", False) = 1, True, False)
+        CheckBox_Automat.Checked = Rejestr_Odczytaj("Automat", False) = 1
         ' A stored "0" means unchecked, and any other value means checked.
-        CheckBox_StockLight.Checked = IIf(Rejestr_Odczytaj_DopiszJakNieMa("Automat_StockLight", "0").ToString.Trim = "0", False, True)
+        CheckBox_StockLight.Checked = Rejestr_Odczytaj_DopiszJakNieMa("Automat_StockLight", "0").ToString.Trim <> "0"
 
         __CenaBrutto = Rejestr_Odczytaj("LP ceny brutto", False).ToString.Trim
         __CenaNetto = Rejestr_Odczytaj("LP ceny netto", False).ToString.Trim
@@ -189,7 +189,7 @@ Public Class Form1
                 End If
             End If
             If CheckBox_Full.Checked Then
-                Dim pom_xml As String = Przygotuj_Plik_XML2IaI_Full(pom_tabTWR, pom_folder)
+                Przygotuj_Plik_XML2IaI_Full(pom_tabTWR, pom_folder)
             End If
             NotifyIcon1.ShowBalloonTip(1500, Me.Text, "Zakończono eksport danych.", ToolTipIcon.Info)
             LOG_Zapisz_do_LOGu(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; " & "Zakończono eksport danych.", "", "Ścieżka do plików LOG")
@@ -199,10 +199,10 @@ Public Class Form1
         End If
         ' The full export is one-shot and is unticked after every run. The stock export is saved
         ' in the registry and repeats on every timed run.
-        CheckBox_Full.Checked = 0
+        CheckBox_Full.Checked = False
         Timer1.Enabled = CheckBox_Automat.Checked
         If CheckBox_Automat.Checked Then
-            __czas = Convert.ToInt64(NumericUpDown1.Value)
+            __czas = NumericUpDown1.Value
             Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
             Label_kolejne.Visible = True
         End If

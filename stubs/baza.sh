@@ -3,7 +3,11 @@
 # and database optima (the program's default connection setting) with stubs/optima.sql, once.
 set -e
 skrypty=$(dirname "$(readlink -f "$0")")
-pg_lsclusters -h | grep -q online || pg_ctlcluster "$(pg_lsclusters -h | awk 'NR==1{print $1}')" main start
+if ! pg_lsclusters -h | grep -q online; then
+  # no cluster runs: a socket lock left by a machine copied while the server ran is stale
+  rm -f /var/run/postgresql/.s.PGSQL.*.lock
+  pg_ctlcluster "$(pg_lsclusters -h | awk 'NR==1{print $1}')" main start
+fi
 cd /tmp
 if ! su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'optima'\"" | grep -q 1; then
   su postgres -c "psql -q -c \"CREATE ROLE optima LOGIN PASSWORD 'optima'\" -c 'CREATE DATABASE optima OWNER optima'"
